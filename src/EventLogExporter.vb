@@ -26,6 +26,15 @@ Partial Public NotInheritable Class EventLogExporter
 
   ' ==================================================================================================
 
+  Public Sub New()
+
+    '  One row a log and one column a level, from the bounds of their enums.
+
+    ReDim mbLevels(WindowsEventLogEnum.Last, StandardEventLevel.Verbose)
+    ReDim mbLogsRequested(WindowsEventLogEnum.Last)
+
+  End Sub
+
   Public Sub New(OutputFile As String)
 
     Me.New
