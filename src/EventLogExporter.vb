@@ -167,6 +167,7 @@ Partial Public NotInheritable Class EventLogExporter
       Throw
 
     Finally
+      If es IsNot Nothing Then es.Dispose()
       ___BRDebug.ExitMethod2(DebugMode.Normal, "", "Export", "D:\Developer\Repos\SupportFile\SupportFileCreator\EventLogExporter.vb", 167)
 
     End Try

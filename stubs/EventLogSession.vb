@@ -20,6 +20,7 @@ Namespace System.Diagnostics.Eventing.Reader
   End Enum
 
   Public Class EventLogSession
+    Implements IDisposable
 
     ''' <summary>
     ''' No events exist here: the file gets the query it is handed, which shows what the
@@ -28,6 +29,10 @@ Namespace System.Diagnostics.Eventing.Reader
     Public Sub ExportLogAndMessages(path As String, pathType As PathType, query As String, targetFilePath As String,
                                     tolerateQueryErrors As Boolean, targetCultureInfo As CultureInfo)
       File.WriteAllText(targetFilePath, query)
+    End Sub
+
+    ''' <summary>Nothing is held here to release.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
     End Sub
 
   End Class
