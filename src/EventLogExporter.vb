@@ -296,7 +296,7 @@ Partial Public NotInheritable Class EventLogExporter
 
     If Log >= WindowsEventLogEnum.First And Log <= WindowsEventLogEnum.Last Then
 
-      For lLevel As UInt32 = CType(mbLevels.GetLowerBound(INDEX_LEVEL), UInt32) To mbLevels.GetUpperBound(INDEX_LEVEL)
+      For lLevel As UInt32 = mbLevels.GetLowerBound(INDEX_LEVEL) To mbLevels.GetUpperBound(INDEX_LEVEL)
 
         ' Each level is set through the indexer so that the log's requested flag is updated.
         IncludeType(Log, lLevel) = True
@@ -313,7 +313,7 @@ Partial Public NotInheritable Class EventLogExporter
 
     If Level >= StandardEventLevel.LogAlways And Level <= StandardEventLevel.Verbose Then
 
-      For lLog As UInt32 = CType(mbLevels.GetLowerBound(INDEX_LOG), UInt32) To mbLevels.GetUpperBound(INDEX_LOG)
+      For lLog As UInt32 = mbLevels.GetLowerBound(INDEX_LOG) To mbLevels.GetUpperBound(INDEX_LOG)
 
         IncludeType(CType(lLog, WindowsEventLogEnum), Level) = True
 
@@ -334,7 +334,7 @@ Partial Public NotInheritable Class EventLogExporter
 
     mbLogsRequested(Log) = False
 
-    For lLevel As UInt32 = CType(mbLevels.GetLowerBound(INDEX_LEVEL), UInt32) To mbLevels.GetUpperBound(INDEX_LEVEL)
+    For lLevel As UInt32 = mbLevels.GetLowerBound(INDEX_LEVEL) To mbLevels.GetUpperBound(INDEX_LEVEL)
 
       If IncludeType(Log, lLevel) = True Then
         mbLogsRequested(Log) = True
