@@ -191,7 +191,6 @@ Partial Public NotInheritable Class EventLogExporter
   Private Function BuildXPath() As String
 
     Dim sXPath As String = ""
-    Dim sNodeXPath As String
     Dim bAnyNodesAdded As Boolean = False
 
     ' The logs are always appended in the order Application, Security, Setup, System.
@@ -199,32 +198,28 @@ Partial Public NotInheritable Class EventLogExporter
 
     If mbLogsRequested(WindowsEventLogEnum.Application) Then
 
-      sNodeXPath = BuildNode(WindowsEventLogEnum.Application, "Application")
-      sXPath &= sNodeXPath
+      sXPath &= BuildNode(WindowsEventLogEnum.Application, "Application")
       bAnyNodesAdded = True
 
     End If
 
     If mbLogsRequested(WindowsEventLogEnum.Security) Then
 
-      sNodeXPath = BuildNode(WindowsEventLogEnum.Security, "Security")
-      sXPath &= sNodeXPath
+      sXPath &= BuildNode(WindowsEventLogEnum.Security, "Security")
       bAnyNodesAdded = True
 
     End If
 
     If mbLogsRequested(WindowsEventLogEnum.Setup) Then
 
-      sNodeXPath = BuildNode(WindowsEventLogEnum.Setup, "Setup")
-      sXPath &= sNodeXPath
+      sXPath &= BuildNode(WindowsEventLogEnum.Setup, "Setup")
       bAnyNodesAdded = True
 
     End If
 
     If mbLogsRequested(WindowsEventLogEnum.System) Then
 
-      sNodeXPath = BuildNode(WindowsEventLogEnum.System, "System")
-      sXPath &= sNodeXPath
+      sXPath &= BuildNode(WindowsEventLogEnum.System, "System")
       bAnyNodesAdded = True
 
     End If
