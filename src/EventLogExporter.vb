@@ -135,9 +135,8 @@ Partial Public NotInheritable Class EventLogExporter
 
     Dim es As EventLogSession
     Dim sXPath As String
-    Dim eDebugMode As DebugMode = DebugMode.Normal
 
-    ___BRDebug.EnterMethod2(eDebugMode, "", "Export", "D:\Developer\Repos\SupportFile\SupportFileCreator\EventLogExporter.vb", 145)
+    ___BRDebug.EnterMethod2(DebugMode.Normal, "", "Export", "D:\Developer\Repos\SupportFile\SupportFileCreator\EventLogExporter.vb", 145)
 
     Try
 
